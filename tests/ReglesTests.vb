@@ -1,0 +1,109 @@
+' The rules the jobs rest on, each through pp5axes as Executer calls it.
+Public Class ReglesTests
+    Private Const Vertical As String = ",0.000000,0.000000,1.000000"
+    Private Const Debut As String = "N10 G0 G40 G49 G80 G90 M9" & vbLf & "N15 G52 X0. Y0. Z0." & vbLf & "N20 (------------)" & vbLf
+    Private Const Fin As String = "N9999 G53 G90 G0 Z0. H0"
+
+    Private Shared Function Blocs(ParamArray lignes() As String) As String
+        Return String.Join(vbLf, lignes) & vbLf
+    End Function
+
+    <Fact>
+    Public Sub Seqno_numerote_depuis_sa_valeur_et_OFF_retire_les_numeros()
+        Dim tap = Traiter("21.tap", "PARTNO 21", "SEQNO/100,INCR,10", "LOADTL/3,1", "FEDRAT/400.0000,MMPM", "RAPID",
+            "GOTO/10.00000,20.00000,30.00000" & Vertical, "SEQNO/OFF",
+            "GOTO/10.00000,20.00000,2.00000" & Vertical, "LOADTL/4,1", "END")
+        Assert.StartsWith("%O0021" & vbLf & "N110 G0 G40 G49 G80 G90 M9" & vbLf & "N120 ", tap)
+        ' With numbering off the tool change takes the tool number and the end its own N9999.
+        Assert.Contains(Blocs("N240 G43 Z30. H3", " G1 G94 Z2. F400", "N0004 G53 G90 G0 Z0. H0", " M1", " T0004 M6", " T0003", " M9", Fin, " M5"), tap)
+    End Sub
+
+    <Fact>
+    Public Sub Partno_et_sous_programmes_donnent_leurs_fichiers()
+        Dim source = Ecrire("PARTNO PIECE 42-B", "LOADTL/3,1", "CALSUB/3", "DEFSUB/3",
+            "GOTO/10.00000,20.00000,2.00000" & Vertical, "ENDSUB",
+            "GOTO/10.00000,20.00000,30.00000" & Vertical, "END")
+        Module_PP_5AX.pp5axes(source)
+        Dim tap = Lire(source, "42.tap")
+        Assert.StartsWith("%O0042" & vbLf & Debut, tap)
+        Assert.Contains(Blocs("N35 T0003 M6", "N40 M98 P0003", "N80 Z30.", "N85 M9"), tap)
+        Dim sp = Lire(source, "42S0003.tap")
+        Assert.StartsWith("%O0003" & vbLf & "N45 S10 M3", sp)
+        Assert.EndsWith(Blocs("N70 M10", "N75 M99", "%", ""), sp)
+    End Sub
+
+    <Fact>
+    Public Sub Vecteur_incline_donne_A_et_C_avec_leurs_blocages()
+        Dim tap = Traiter("32.tap", "PARTNO 32", "LOADTL/3,1", "FEDRAT/400.0000,MMPM", "RAPID",
+            "GOTO/10.00000,0.00000,30.00000,0.707107,0.000000,0.707107", "CLAMP/OFF",
+            "GOTO/10.00000,0.00000,30.00000,0.000000,0.707107,0.707107",
+            "GOTO/10.00000,0.00000,30.00000" & Vertical, "END")
+        Assert.Contains(Blocs("N40 M79", "N45 M11", "N50 G0 G54 G90 A45. C90.", "N55 M78", "N60 M10", "N65 X0. Y-14.142 S10 M3", "N70 G43 Z28.284 H3"), tap)
+        ' CLAMP/OFF: the clamped C is freed once and then left free, as is A.
+        Assert.Contains(Blocs("N75 M11", "N80 G1 G94 X10. Y-21.213 Z21.213 C0. F400", "N85 Y0. Z30. A0.", "N90 M9"), tap)
+    End Sub
+
+    Private ReadOnly arcDepart() As String = {
+        "LOADTL/3,1", "SPINDL/2000.0000,CLW", "FEDRAT/400.0000,MMPM",
+        "GOTO/30.00000,50.00000,0.00000" & Vertical}
+
+    Private Shared Function Arc(indirv As String, centre As String, rayon As String, fin As String) As String
+        Return "INDIRV/ " & indirv & vbLf & "TLON,GOFWD/ (CIRCLE/ " & centre & ", $" & vbLf & " " & rayon & "), ON, (LINE/ " & centre & ", $" & vbLf & " " & fin & ")"
+    End Function
+
+    <Fact>
+    Public Sub Cercle_donne_G2_ou_G3_avec_I_J_et_fusionne_sur_un_meme_centre()
+        Dim tap = Traiter("33.tap", "PARTNO 33", String.Join(vbLf, arcDepart),
+            Arc("0.000000, 1.000000, 0.000000", "50.00000, 50.00000, 0.00000", "20.00000", "50.00000, 70.00000, 0.00000"),
+            Arc("1.000000, 0.000000, 0.000000", "50.00000, 50.00000, 0.00000", "20.00000", "70.00000, 50.00000, 0.00000"),
+            Arc("0.000000, -1.000000, 0.000000", "80.00000, 50.00000, 0.00000", "10.00000", "90.00000, 50.00000, 0.00000"),
+            "GOTO/90.00000,50.00000,5.00000" & Vertical, "END")
+        Assert.Contains(Blocs("N65 M10", "N70 G2 X70. Y50. I20. J0.", "N75 G3 X90. Y50. I10. J0.", "N80 G1 Z5.", "N85 M9"), tap)
+    End Sub
+
+    <Fact>
+    Public Sub Helice_ecrit_ses_tours_complets_avec_Z_reparti()
+        Dim tap = Traiter("34.tap", "PARTNO 34", String.Join(vbLf, arcDepart),
+            "HELICAL/ 50.00000,50.00000,0.00000,0.00000,1.00000,0.00000,0,0,0,0,0,810.00000,0,0,50.00000,70.00000,-8.10000",
+            "GOTO/50.00000,70.00000,5.00000" & Vertical, "END")
+        Assert.Contains(Blocs("N65 M10", "N70 G2 X30. Y50. Z-3.6 I20. J0.", "N75 X30. Y50. Z-7.2 I20. J0.", "N80 X50. Y70. Z-8.1 I20. J0.", "N85 G1 Z5."), tap)
+    End Sub
+
+    <Fact>
+    Public Sub Cycles_de_percage_donnent_Q_R_et_G98_ou_G99()
+        Dim tap = Traiter("35.tap", "PARTNO 35", "LOADTL/3,1", "SPINDL/1000.0000,CLW",
+            "CYCLE/DEEP,-12.0000,3.0000,MMPM,100.0000,2.0000,POSZ,10.0000",
+            "GOTO/10.00000,20.00000,0.00000" & Vertical,
+            "CYCLE/DRILL,-5.0000,MMPM,80.0000,3.0000",
+            "GOTO/30.00000,20.00000,0.00000" & Vertical, "CYCLE/OFF", "END")
+        ' POSZ above R gives G98 and a clearance at point Z plus POSZ; without POSZ, R and G99.
+        Assert.Contains(Blocs("N65 X10. Y20. S1000 M3", "N70 G43 Z10. H3", "N75 G83 G94 G98 Z-12. Q3. R2. F100",
+            "N80 G80", "N85 G0 X30.", "N90 Z3.", "N95 G81 G99 Z-5. R3. F80", "N100 G80", "N105 M9"), tap)
+    End Sub
+
+    <Fact>
+    Public Sub Avances_et_vitesses_MMPR_SFM_et_leurs_bornes()
+        Dim tap = Traiter("36.tap", "PARTNO 36", "CUTTER/10.0000,0.0000", "LOADTL/3,1",
+            "SPINDL/1000.0000,CLW", "FEDRAT/0.2000,MMPR", "GOTO/10.00000,20.00000,30.00000" & Vertical,
+            "SPINDL/200.0000,SFM,CLW", "FEDRAT/20000.0000,MMPM", "GOTO/10.00000,20.00000,20.00000" & Vertical,
+            "SPINDL/5.0000,CLW", "FEDRAT/0.1000,MMPM", "GOTO/10.00000,20.00000,10.00000" & Vertical,
+            "SPINDL/30000.0000,CLW", "GOTO/10.00000,20.00000,0.00000" & Vertical, "END")
+        Assert.Contains(Blocs("N55 G1 G54 G90 G94 X10. Y20. Z30. A0. C0. F200", "N60 M78", "N65 M10",
+            "N70 S6366 M3", "N75 Z20. F10000", "N80 S10 M3", "N85 Z10. F1", "N90 S20000 M3", "N95 Z0."), tap)
+    End Sub
+
+    <Fact>
+    Public Sub Catmat_rapporte_les_points_au_premier_repere()
+        Dim tap = Traiter("37.tap", "PARTNO 37", "LOADTL/3,1", "FEDRAT/400.0000,MMPM",
+            "CATMAT/1,0,0,0,1,0,0,0,1,5,5,0,", "GOTO/10.00000,0.00000,0.00000" & Vertical,
+            "CATMAT/0,-1,0,1,0,0,0,0,1,5,5,0,", "GOTO/10.00000,0.00000,1.00000" & Vertical, "END")
+        Assert.Contains(Blocs("N55 G1 G54 G90 G94 X10. Y0. Z0. A0. C0. F400", "N60 M78", "N65 M10", "N70 X0. Y10. Z1.", "N75 M9"), tap)
+    End Sub
+
+    <Fact>
+    Public Sub PresenceFichier_refuse_un_fichier_absent()
+        Dim source = Ecrire("PARTNO 1")
+        Assert.True(Module_PP_5AX.PresenceFichier(source))
+        Assert.False(Module_PP_5AX.PresenceFichier(source & ".absent"))
+    End Sub
+End Class
