@@ -1762,7 +1762,6 @@ fin:
         Dim long1 As Double
         Dim finoldvar As varclass
         Dim finnewvar As varclass
-        Dim varfalse As sortieclass
 
         caldebpointdebut = newvar.ptd
         '----------------------------------initialisation variables ------------------------
@@ -1815,7 +1814,7 @@ fin:
                 Else
                     finnewvar.ptd = caldebbetter
                     finnewvar.ptf = calfinpoint2
-                    format_sortie(oldvar, finnewvar, varfalse)
+                    format_sortie(oldvar, finnewvar, sortie)
                     oldvar = finnewvar
                     caldebbetter = newvar.ptd
                 End If

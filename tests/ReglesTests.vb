@@ -106,4 +106,24 @@ Public Class ReglesTests
         Assert.True(Module_PP_5AX.PresenceFichier(source))
         Assert.False(Module_PP_5AX.PresenceFichier(source & ".absent"))
     End Sub
+
+    <Fact>
+    Public Sub Lintol_decoupe_le_mouvement_en_blocs_qui_se_suivent()
+        Dim tap = Traiter("8.tap", "PARTNO OP 8", "LOADTL/4,1", "SPINDL/2000.0000,CLW", "FEDRAT/400.0000,MMPM", "RAPID",
+            "GOTO/40.00000,0.00000,5.00000,0.000000,-0.500000,0.866025",
+            "GOTO/40.00000,0.00000,0.00000,0.000000,-0.500000,0.866025", "LINTOL/0.05",
+            "GOTO/0.00000,40.00000,0.00000,0.500000,0.000000,0.866025", "END")
+        Dim lignes = tap.Split(CChar(vbLf))
+        Dim debut = System.Array.IndexOf(lignes, "N75 G1 G94 Y0. Z0. F400")
+        Dim segments = 0
+        ' Every block from N75 to the end's M9 follows the one before by 5, each segment framed by
+        ' M11 and M10.
+        For n = debut To System.Array.FindIndex(lignes, debut, Function(l) l.EndsWith(" M9"))
+            Assert.StartsWith("N" & (75 + 5 * (n - debut)) & " ", lignes(n))
+            If lignes(n).Contains(" X") Then segments += 1 : Assert.Equal(lignes(n - 1).Substring(lignes(n - 1).IndexOf(" ")), " M11") : Assert.EndsWith(" M10", lignes(n + 1))
+        Next
+        Assert.True(segments > 1)
+        Assert.Contains(Blocs("N85 X-38.765 Y.565 Z.326 C177.188", "N90 M10"), tap)
+        Assert.Contains(Blocs("N425 M11", "N430 X-40. Y0. Z0. C90.", "N435 M10", "N440 M9"), tap)
+    End Sub
 End Class
