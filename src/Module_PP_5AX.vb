@@ -732,11 +732,15 @@ Module Module_PP_5AX
                 End If
                 If InStr(buffer, "LOADTL") = 1 Then
 
-                    ' fichapt starts at 2, so each LOADTL takes the following entry of the
-                    ' first-pass list as its preselect.
+                    ' fichapt starts at 2, so each tool change takes the following entry of the
+                    ' first-pass list as its preselect. Only a change that is written moves on: the
+                    ' first pass dropped a LOADTL of the tool in place, and one before a buffered
+                    ' arc is replayed.
                     newvar.outil.ts = tabe_apt(fichapt)
                     word_loadtl()
-                    fichapt = fichapt + 1
+                    If Len(sortie.chaine) > 0 And sortie.cetat <> 1 Then
+                        fichapt = fichapt + 1
+                    End If
 
                     If sortie.cetat = 1 Then
                         sortie.cetat = 2

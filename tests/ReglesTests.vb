@@ -33,6 +33,16 @@ Public Class ReglesTests
     End Sub
 
     <Fact>
+    Public Sub Preselection_saute_un_outil_repete_et_garde_le_premier_pour_la_fin()
+        Dim tap = Traiter("31.tap", "PARTNO 31", "LOADTL/3,1", "LOADTL/3,1", "LOADTL/5,1", "LOADTL/3,1", "END")
+        ' The last change loads the first tool again, so it has no preselect and the end no reload.
+        Assert.Equal("%O0031" & vbLf & Debut & Blocs("N25 G53 G90 G0 Z0. H0", "N30 M1", "N35 T0003 M6", "N40 T0005",
+            "N45 G53 G90 G0 Z0. H0", "N50 M1", "N55 T0005 M6", "N60 T0003",
+            "N65 G53 G90 G0 Z0. H0", "N70 M1", "N75 T0003 M6",
+            "N80 M9", "N85 G53 G90 G0 Z0. H0", "N90 M5", "N95 G53 G90 G0 X0. Y0.", "N100 M30", "%", ""), tap)
+    End Sub
+
+    <Fact>
     Public Sub Vecteur_incline_donne_A_et_C_avec_leurs_blocages()
         Dim tap = Traiter("32.tap", "PARTNO 32", "LOADTL/3,1", "FEDRAT/400.0000,MMPM", "RAPID",
             "GOTO/10.00000,0.00000,30.00000,0.707107,0.000000,0.707107", "CLAMP/OFF",
