@@ -355,6 +355,8 @@ Module Module_PP_5AX
         Dim cstold As Short
         Dim ifix As Double
         Dim path As String = ""
+        Dim chaine_attente As String
+        Dim bloc_attente As Integer
 
         newvar.Initialize()
         oldvar.Initialize()
@@ -557,6 +559,10 @@ Module Module_PP_5AX
 
             If ibonobch = 0 Then
                 newvar.etat = 0
+                ' What stands before this statement: text not yet written, such as an arc that a
+                ' following arc flushed, and the block number.
+                chaine_attente = sortie.chaine
+                bloc_attente = numeroBloc
                 ' Only the digits of the part name are kept, joined together. The number must be
                 ' 1..9999, otherwise 0001 is used. Example: "PIECE 42-B" gives file 42.tap headed
                 ' %O0042.
@@ -780,12 +786,12 @@ Module Module_PP_5AX
                         sortie.cetat = 2
                     End If
                 End If
-                ' A changed speed makes a buffered arc be written before the new speed takes
-                ' effect.
+                ' A changed speed, or a form that writes text (OFF, LOCK, OUT), makes a buffered
+                ' arc be written first.
                 If InStr(buffer, "SPINDL") = 1 Then
 
                     word_spindl()
-                    If sortie.cetat = 1 And newvar.outil.s <> oldvar.outil.s Then
+                    If sortie.cetat = 1 And (newvar.outil.s <> oldvar.outil.s Or newvar.etat = 1) Then
                         sortie.cetat = 2
                     End If
                 End If
@@ -1079,12 +1085,15 @@ Module Module_PP_5AX
                 End If
                 ' A buffered arc (cetat 1) is written once another statement arrives (cetat 2).
                 ' The state saved with the arc replaces newvar and oldvar, so what the current
-                ' statement did to them is dropped; the arc is formatted, printed below, and
-                ' ecrire = -1 replays the same statement on the next round.
+                ' statement did to them is dropped, and so are its text and block numbers, but a
+                ' DEFSUB header that its replay won't write again; the arc is formatted, printed
+                ' below, and ecrire = -1 replays the same statement on the next round.
                 If sortie.cetat = 2 And ecrire = 1 Then
                     newvar = sortie.imanew1
                     oldvar = sortie.imaold1
                     newvar.etat = 1
+                    numeroBloc = bloc_attente
+                    If InStr(buffer, "DEFSUB") <> 1 Then sortie.chaine = chaine_attente
                     spcircle()
                     ecrire = -1
                     sortie.cetat = 0

@@ -117,6 +117,22 @@ Public Class ReglesTests
         Assert.False(Module_PP_5AX.PresenceFichier(source & ".absent"))
     End Sub
 
+    ' A statement after a buffered arc is written once, after the arc, with numbers that follow on;
+    ' SPINDL/OFF too, a tool change keeps its preselect, and a DEFSUB its header.
+    <Fact>
+    Public Sub Instruction_apres_un_arc_ecrite_une_fois_apres_lui()
+        Dim source = Ecrire("PARTNO 7", String.Join(vbLf, arcDepart),
+            Arc("0.000000, 1.000000, 0.000000", "50.00000, 50.00000, 0.00000", "20.00000", "70.00000, 50.00000, 0.00000"), "STOP",
+            Arc("0.000000, -1.000000, 0.000000", "50.00000, 50.00000, 0.00000", "20.00000", "30.00000, 50.00000, 0.00000"), "SPINDL/OFF",
+            Arc("0.000000, 1.000000, 0.000000", "50.00000, 50.00000, 0.00000", "20.00000", "70.00000, 50.00000, 0.00000"), "LOADTL/5,1",
+            "FEDRAT/400.0000,MMPM", "GOTO/30.00000,50.00000,0.00000" & Vertical,
+            Arc("0.000000, 1.000000, 0.000000", "50.00000, 50.00000, 0.00000", "20.00000", "70.00000, 50.00000, 0.00000"), "DEFSUB/2", "ENDSUB", "END")
+        Module_PP_5AX.pp5axes(source)
+        Assert.Contains(Blocs("N75 G2 X70. Y50. I20. J0.", " M0", "N80 X30. Y50. I-20. J0.", "M5", "N85 X70. Y50. I20. J0.",
+            "N90 G53 G90 G0 Z0. H0", "N95 M1", "N100 T0005 M6", "N105 T0003", "N110 S10 M3"), Lire(source, "7.tap"))
+        Assert.StartsWith("%O0002" & vbLf & "N", Lire(source, "7S0002.tap"))
+    End Sub
+
     <Fact>
     Public Sub Lintol_decoupe_le_mouvement_en_blocs_qui_se_suivent()
         Dim tap = Traiter("8.tap", "PARTNO OP 8", "LOADTL/4,1", "SPINDL/2000.0000,CLW", "FEDRAT/400.0000,MMPM", "RAPID",
