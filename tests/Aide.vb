@@ -3,9 +3,15 @@
 Friend Module Aide
     Friend Function Ecrire(ParamArray lignes() As String) As String
         Dim dossier = Path.Combine(Path.GetTempPath(), System.Guid.NewGuid().ToString("N"))
+        Dim source = Path.Combine(dossier, "PIECE.APT")
         Directory.CreateDirectory(dossier)
-        File.WriteAllLines(Path.Combine(dossier, "PIECE.APT"), lignes)
-        Return Path.Combine(dossier, "PIECE.APT").Replace("/", "\")
+        File.WriteAllLines(source, lignes)
+        Return source.Replace("/", "\")
+    End Function
+
+    ' The blocks given, each ended by a line feed as in a .tap read back.
+    Friend Function Blocs(ParamArray lignes() As String) As String
+        Return String.Join(vbLf, lignes) & vbLf
     End Function
 
     Friend Function Lire(source As String, nom As String) As String

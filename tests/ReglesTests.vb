@@ -4,10 +4,6 @@ Public Class ReglesTests
     Private Const Debut As String = "N10 G0 G40 G49 G80 G90 M9" & vbLf & "N15 G52 X0. Y0. Z0." & vbLf & "N20 (------------)" & vbLf
     Private Const Fin As String = "N9999 G53 G90 G0 Z0. H0"
 
-    Private Shared Function Blocs(ParamArray lignes() As String) As String
-        Return String.Join(vbLf, lignes) & vbLf
-    End Function
-
     <Fact>
     Public Sub Seqno_numerote_depuis_sa_valeur_et_OFF_retire_les_numeros()
         Dim tap = Traiter("21.tap", "PARTNO 21", "SEQNO/100,INCR,10", "LOADTL/3,1", "FEDRAT/400.0000,MMPM", "RAPID",

@@ -26,7 +26,7 @@ Public Class TravauxTests
     Public Sub Executer_ecrit_le_programme_principal()
         Dim source = Ecrire(piece)
         Assert.Equal("12.tap", Executer(source).Label2.Text)
-        Assert.Equal(String.Join(vbLf,
+        Assert.Equal(Blocs(
             "%O0012",
             "N10 G0 G40 G49 G80 G90 M9", "N15 G52 X0. Y0. Z0.", "N20 (------------)",
             "N25 G53 G90 G0 Z0. H0", "N30 M1", "N35 T0003 M6", "N40 T0005",
@@ -36,7 +36,7 @@ Public Class TravauxTests
             "N105 M79", "N110 M11", "N115 G0 G54 G90 A0. C0.", "N120 M78", "N125 M10",
             "N130 X0. Y0. S3000 M4", "N135 G43 Z10. H5",
             "N140 M9", "N145 G53 G90 G0 Z0. H0", "N150 M5", "N155 G53 G90 G0 X0. Y0.",
-            "N160 T0003 M6", "N165 M30", "%", "", ""), Lire(source, "12.tap"))
+            "N160 T0003 M6", "N165 M30", "%", ""), Lire(source, "12.tap"))
     End Sub
 
     ' A recording WordPad of the test's own, laid out as stubs/wordpad: the executable in nested
