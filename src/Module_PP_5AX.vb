@@ -733,7 +733,7 @@ Module Module_PP_5AX
                     End If
                 End If
                 If InStr(buffer, "CUTTER") = 1 Then
-                    newvar.outil.dia = Val(Mid(buffer, InStr(buffer, "/") + 1, InStr(buffer, ",")))
+                    newvar.outil.dia = Val(Mid(buffer, InStr(buffer, "/") + 1))
                     newvar.etat = 0
                 End If
                 If InStr(buffer, "LOADTL") = 1 Then
@@ -1604,7 +1604,7 @@ fin:
     ''' and diameter 10: G41 G3 gives 20/25 = 0.8 F, G41 G2 gives 20/15, about 1.33 F. Without
     ''' compensation or on a straight move Forigin is used as it is.
     ''' </summary>
-    Private Sub calculavance(ByVal parg5 As String, ByRef sfed As String)
+    Private Sub calculavance(ByRef parg5 As String, ByRef sfed As String)
         Dim dist1 As Double
         Dim ab1 As Double
         Dim ab2 As Double
@@ -2808,7 +2808,7 @@ fin:
         cercle.debut = newvar.ptf
         ptindirv = newvar.ptfa
         ptd = newvar.ptd
-        chaine_urlaptsource = Mid(buffer, InStr(buffer, "HELICAL/") + 9)
+        chaine_urlaptsource = Mid(buffer, InStr(buffer, "HELICAL/") + 8)
         cstng43 = Mid(chaine_urlaptsource, 1, InStr(chaine_urlaptsource, ",") - 1)
         ptd.x = Val(cstng43)
 
@@ -2985,7 +2985,7 @@ fin:
                 newvar.ge = 94
             End If
         Else
-            avance = Mid(buffer, InStr(buffer, "/") + 1, InStr(buffer, ","))
+            avance = Mid(buffer, InStr(buffer, "/") + 1)
             newvar.outil.Forigin = Val(avance)
             newvar.outil.f = newvar.outil.Forigin
             If InStr(buffer, "MMPR") > 0 Then
@@ -3300,7 +3300,7 @@ fin:
             If newvar.ga <> 0 And newvar.ga <> 73 And newvar.ga <> 74 And newvar.ga <> 76 _
                 And newvar.ga <> 81 And newvar.ga <> 82 And newvar.ga <> 83 And newvar.ga <> 84 _
                 And newvar.ga <> 85 And newvar.ga <> 86 And newvar.ga <> 87 And newvar.ga <> 88 _
-                And newvar.ga <> 80 Then
+                And newvar.ga <> 89 And newvar.ga <> 80 Then
                 newvar.ga = 1
             End If
             oldvar.ga = 1.0E+100

@@ -70,7 +70,7 @@ Public Class ReglesTests
     <Fact>
     Public Sub Helice_ecrit_ses_tours_complets_avec_Z_reparti()
         Dim tap = Traiter("34.tap", "PARTNO 34", String.Join(vbLf, arcDepart),
-            "HELICAL/ 50.00000,50.00000,0.00000,0.00000,1.00000,0.00000,0,0,0,0,0,810.00000,0,0,50.00000,70.00000,-8.10000",
+            "HELICAL/50.00000,50.00000,0.00000,0.00000,1.00000,0.00000,0,0,0,0,0,810.00000,0,0,50.00000,70.00000,-8.10000",
             "GOTO/50.00000,70.00000,5.00000" & Vertical, "END")
         Assert.Contains(Blocs("N65 M10", "N70 G2 X30. Y50. Z-3.6 I20. J0.", "N75 X30. Y50. Z-7.2 I20. J0.", "N80 X50. Y70. Z-8.1 I20. J0.", "N85 G1 Z5."), tap)
     End Sub
@@ -81,21 +81,35 @@ Public Class ReglesTests
             "CYCLE/DEEP,-12.0000,3.0000,MMPM,100.0000,2.0000,POSZ,10.0000",
             "GOTO/10.00000,20.00000,0.00000" & Vertical,
             "CYCLE/DRILL,-5.0000,MMPM,80.0000,3.0000",
-            "GOTO/30.00000,20.00000,0.00000" & Vertical, "CYCLE/OFF", "END")
+            "GOTO/30.00000,20.00000,0.00000" & Vertical, "CYCLE/THRU,-12.0000,MMPM,100.0000,2.0000,DWELLV,2,0,1.5000,",
+            "MOVETO/OUT", "GOTO/50.00000,20.00000,0.00000" & Vertical, "CYCLE/OFF", "END")
         ' POSZ above R gives G98 and a clearance at point Z plus POSZ; without POSZ, R and G99.
         Assert.Contains(Blocs("N65 X10. Y20. S1000 M3", "N70 G43 Z10. H3", "N75 G83 G94 G98 Z-12. Q3. R2. F100",
-            "N80 G80", "N85 G0 X30.", "N90 Z3.", "N95 G81 G99 Z-5. R3. F80", "N100 G80", "N105 M9"), tap)
+            "N80 G80", "N85 G0 X30.", "N90 Z3.", "N95 G81 G99 Z-5. R3. F80"), tap)
+        ' MOVETO/OUT keeps a G89 cycle, for its own point and the next.
+        Assert.Contains(Blocs("N105 G89 G99 Z-12. P1.5 R2. F100", "N110 G80", "N115 G0 X50.", "N120 Z2.", "N125 G89 G99 Z-12. P1.5 R2. F100", "N130 G80", "N135 M9"), tap)
     End Sub
 
     <Fact>
     Public Sub Avances_et_vitesses_MMPR_SFM_et_leurs_bornes()
-        Dim tap = Traiter("36.tap", "PARTNO 36", "CUTTER/10.0000,0.0000", "LOADTL/3,1",
+        Dim tap = Traiter("36.tap", "PARTNO 36", "CUTTER/10.0000", "LOADTL/3,1",
             "SPINDL/1000.0000,CLW", "FEDRAT/0.2000,MMPR", "GOTO/10.00000,20.00000,30.00000" & Vertical,
-            "SPINDL/200.0000,SFM,CLW", "FEDRAT/20000.0000,MMPM", "GOTO/10.00000,20.00000,20.00000" & Vertical,
+            "SPINDL/200.0000,SFM,CLW", "FEDRAT/20000.0000", "GOTO/10.00000,20.00000,20.00000" & Vertical,
             "SPINDL/5.0000,CLW", "FEDRAT/0.1000,MMPM", "GOTO/10.00000,20.00000,10.00000" & Vertical,
             "SPINDL/30000.0000,CLW", "GOTO/10.00000,20.00000,0.00000" & Vertical, "END")
         Assert.Contains(Blocs("N55 G1 G54 G90 G94 X10. Y20. Z30. A0. C0. F200", "N60 M78", "N65 M10",
             "N70 S6366 M3", "N75 Z20. F10000", "N80 S10 M3", "N85 Z10. F1", "N90 S20000 M3", "N95 Z0."), tap)
+    End Sub
+
+    ' FEDRAT/INVERS,ON: a C turn at one radius takes G93 and an inverse time F, a plain move G94
+    ' again.
+    <Fact>
+    Public Sub Avance_inverse_G93_pour_une_rotation_et_G94_sinon()
+        Dim tap = Traiter("38.tap", "PARTNO 38", "LOADTL/3,1", "FEDRAT/500.0000,MMPM",
+            "GOTO/50.00000,0.00000,0.00000,0.500000,0.000000,0.866025", "FEDRAT/INVERS,ON",
+            "GOTO/50.00000,0.00000,0.00000,0.000000,0.500000,0.866025",
+            "GOTO/60.00000,0.00000,0.00000,0.000000,0.500000,0.866025", "END")
+        Assert.Contains(Blocs("N75 G93 X50. Y0. Z0. C0. F6.366", "N80 M10", "N85 G94 X60. F500"), tap)
     End Sub
 
     <Fact>
