@@ -1849,63 +1849,61 @@ fin:
         Dim axe2 As String
         Dim axe3 As String
         Dim res As String
-        Dim locfnsc As String
-        Dim cstng43 As String
-        Dim cstng55 As String
+        Dim bloc682 As String
+        Dim fa As String
+        Dim fc As String
         Dim fcuri As String
         Dim fcurj As String
-        Dim zing2 As String
-        Dim zing3 As Double
-        Dim zing4 As String
-        Dim zing5 As Double
+        Dim znew As Double
+        Dim zold As Double
         Dim fg0 As String
         Dim fg1 As String
-        Dim zpro As String
+        Dim fg90 As String
         Dim fg43_49 As String
         Dim fstype As String
-        Dim sday As String
+        Dim fxyvit As String
         Dim farr As String
         Dim fclamps As String
         Dim fdeclamps As String
         Dim fclampc As String
         Dim fdeclampc As String
         Dim fg40_41_42 As String
-        Dim fng34 As String
+        Dim fg43h As String
         Dim fd As String
         Dim fh As String
-        Dim simpzplun As String
+        Dim fac As String
         Dim sf As String
-        Dim F4464 As String
-        Dim facc_dcc As String
+        Dim fg51q0 As String
+        Dim fg51q1r As String
         Dim fg68_2 As String
-        Dim fg84_85 As String
-        Dim fa_points As String
+        Dim fg69 As String
+        Dim fg98_99 As String
         Dim fstrlocp As String
         Dim fstrlocq As String
         Dim fvit As String
         Dim flocz As String
         Dim fstr As String
-        Dim svcycx As Double
+        Dim svga As Double
         Dim svptf As pointfinal
         Dim rot_1_4, rot_2_4, rot_3_4 As Double   'coordonnées X,Y,Z  centre rotation
-        Dim rotrapid As Double
-        Dim cstg43prim As Double
+        Dim valnew As Double
+        Dim valold As Double
         Dim valcycle As String
         Dim pzoldvar As String
 
         res = vbNullString
         fg0 = vbNullString
         fg1 = vbNullString
-        zpro = vbNullString
+        fg90 = vbNullString
         fg43_49 = vbNullString
         fstype = vbNullString
         farr = vbNullString
-        fng34 = vbNullString
+        fg43h = vbNullString
         sf = vbNullString
         fg40_41_42 = vbNullString
-        fa_points = vbNullString
+        fg98_99 = vbNullString
         fg68_2 = vbNullString
-        fg84_85 = vbNullString
+        fg69 = vbNullString
 
         '---------------------- traitement des vitesses de rotation
         If newvar.outil.s <> oldvar.outil.s Then
@@ -1926,15 +1924,15 @@ fin:
             fh = csth & Mid(Str(newvar.outil.h), 2)
             Select Case newvar.outil.corrh
                 Case 43
-                    fng34 = cg43
+                    fg43h = cg43
                 Case 43.4
-                    fng34 = cg434
+                    fg43h = cg434
                 Case 49
-                    fng34 = cg49
+                    fg43h = cg49
             End Select
         Else
             fh = vbNullString
-            fng34 = vbNullString
+            fg43h = vbNullString
         End If
         '----------------------- définition des D , G40, G41, G42 -------------------
         If newvar.outil.corrd <> oldvar.outil.corrd Then
@@ -2034,9 +2032,9 @@ fin:
         End If
 
         If newvar.gc <> oldvar.gc Then
-            zpro = cg90
+            fg90 = cg90
         Else
-            zpro = vbNullString
+            fg90 = vbNullString
         End If
 
         If newvar.gd <> oldvar.gd Then
@@ -2062,8 +2060,8 @@ fin:
         End If
 
         ' traitement des coordonnées angulaires
-        rotrapid = Val(chaine(newvar.ptf.dx))
-        cstg43prim = Val(chaine(oldvar.ptf.dx))
+        valnew = Val(chaine(newvar.ptf.dx))
+        valold = Val(chaine(oldvar.ptf.dx))
         ' Values beyond 999999.999 are flagged with an M00 comment in Erreur, which pp5axes writes
         ' before the block.
         If Math.Abs(newvar.ptf.dx) > 999999.999 Then
@@ -2071,20 +2069,20 @@ fin:
         End If
         ' Words are compared on their 3-decimal output, so a difference under 0.0005 does not
         ' repeat a word. In G43.4 mode every axis word is written on each move.
-        If rotrapid <> cstg43prim Or newvar.g434etat = 1 Then
-            cstng43 = csta & chaine(newvar.ptf.dx)
+        If valnew <> valold Or newvar.g434etat = 1 Then
+            fa = csta & chaine(newvar.ptf.dx)
         Else
-            cstng43 = vbNullString
+            fa = vbNullString
         End If
-        rotrapid = Val(chaine(newvar.ptf.ex))
-        cstg43prim = Val(chaine(oldvar.ptf.ex))
+        valnew = Val(chaine(newvar.ptf.ex))
+        valold = Val(chaine(oldvar.ptf.ex))
         If Math.Abs(newvar.ptf.ex) > 999999.999 Then
             sortie.Erreur = sortie.Erreur & ControlChars.Lf & "M00( DEPASSEMENT COORDONNEE C )" & ControlChars.Lf
         End If
-        If rotrapid <> cstg43prim Or newvar.g434etat = 1 Then
-            cstng55 = cstc & chaine(newvar.ptf.ex)
+        If valnew <> valold Or newvar.g434etat = 1 Then
+            fc = cstc & chaine(newvar.ptf.ex)
         Else
-            cstng55 = vbNullString
+            fc = vbNullString
         End If
 
         fclamps = vbNullString
@@ -2096,7 +2094,7 @@ fin:
         ' shows the A axis clamped, caclamp after it when newvar keeps it clamped. With CLAMP/OFF
         ' (cldx 0) the axis is left free and the next move needs no unclamp. C works the same way
         ' below.
-        If InStr(cstng43, csta) > 0 Then
+        If InStr(fa, csta) > 0 Then
             If newvar.cldx = 0 Then
                 If oldvar.cldx = 1 Then
                     fclamps = caunclamp
@@ -2113,7 +2111,7 @@ fin:
                 fdeclamps = caclamp
             End If
         End If
-        If InStr(cstng55, cstc) > 0 Then
+        If InStr(fc, cstc) > 0 Then
             If newvar.clex = 0 Then
                 If oldvar.clex = 1 Then
                     fclampc = ccunclamp
@@ -2132,11 +2130,11 @@ fin:
             End If
         End If
 
-        fg84_85 = vbNullString
+        fg69 = vbNullString
 
-        res = cstng43 & cstng55
-        facc_dcc = vbNullString
-        F4464 = vbNullString
+        res = fa & fc
+        fg51q1r = vbNullString
+        fg51q0 = vbNullString
 
         ' An A or C word in G68.2 auto mode writes a new plane: origin g682x, g682y, g682z turned
         ' by rota, with fixed I90. J0. K-90. when both angles round to 0, else I = C and J = A,
@@ -2146,32 +2144,32 @@ fin:
             rot_2_4 = newvar.rota(2, 1) * newvar.g682x + newvar.rota(2, 2) * newvar.g682y + newvar.rota(2, 3) * newvar.g682z
             rot_3_4 = newvar.rota(3, 1) * newvar.g682x + newvar.rota(3, 2) * newvar.g682y + newvar.rota(3, 3) * newvar.g682z
             If newvar.high_etat = 1 Then
-                F4464 = numN() & cg51q0
-                facc_dcc = numN() & cg51q1r & Mid(Str(newvar.high), 2)
+                fg51q0 = numN() & cg51q0
+                fg51q1r = numN() & cg51q1r & Mid(Str(newvar.high), 2)
             End If
             If Val(chaine(newvar.ptf.dx)) = 0 And Val(chaine(newvar.ptf.ex)) = 0 Then
-                locfnsc = numN() & " G68.2 X" & chaine(rot_1_4) & csty & chaine(rot_2_4) & cstz & chaine(rot_3_4) & " I90. J0. K-90." & ControlChars.Lf & numN() & cg531
-                If Len(facc_dcc) > 1 Then
-                    fg68_2 = facc_dcc & ControlChars.Lf & locfnsc
+                bloc682 = numN() & " G68.2 X" & chaine(rot_1_4) & csty & chaine(rot_2_4) & cstz & chaine(rot_3_4) & " I90. J0. K-90." & ControlChars.Lf & numN() & cg531
+                If Len(fg51q1r) > 1 Then
+                    fg68_2 = fg51q1r & ControlChars.Lf & bloc682
                 Else
-                    fg68_2 = locfnsc
+                    fg68_2 = bloc682
                 End If
             Else
-                locfnsc = numN() & " G68.2 X" & chaine(rot_1_4) & csty & chaine(rot_2_4) & cstz & chaine(rot_3_4) & csti & chaine(newvar.ptf.ex) & cstj & chaine(newvar.ptf.dx) & " K0" & ControlChars.Lf & numN() & cg531
-                If Len(facc_dcc) > 1 Then
-                    fg68_2 = facc_dcc & ControlChars.Lf & locfnsc
+                bloc682 = numN() & " G68.2 X" & chaine(rot_1_4) & csty & chaine(rot_2_4) & cstz & chaine(rot_3_4) & csti & chaine(newvar.ptf.ex) & cstj & chaine(newvar.ptf.dx) & " K0" & ControlChars.Lf & numN() & cg531
+                If Len(fg51q1r) > 1 Then
+                    fg68_2 = fg51q1r & ControlChars.Lf & bloc682
                 Else
-                    fg68_2 = locfnsc
+                    fg68_2 = bloc682
                 End If
             End If
 
             ' An active plane is cancelled with G69 first. In high-speed START mode G5.1 Q0
             ' follows the G69 and G5.1 Q1 R is written just before the new G68.2.
             If oldvar.g682m = 68.2 Then
-                If Len(F4464) > 1 Then
-                    fg84_85 = numN() & " G69" & ControlChars.Lf & F4464
+                If Len(fg51q0) > 1 Then
+                    fg69 = numN() & " G69" & ControlChars.Lf & fg51q0
                 Else
-                    fg84_85 = numN() & cg69
+                    fg69 = numN() & cg69
                 End If
             End If
             ' X, Y and Z are forced after a plane change because the coordinates now refer to the
@@ -2181,32 +2179,32 @@ fin:
             oldvar.ptf.cx = 1.0E+100
         End If
         ' traitement des coordonnées cartésiennes 
-        rotrapid = Val(chaine(newvar.ptf.ax))
-        cstg43prim = Val(chaine(oldvar.ptf.ax))
+        valnew = Val(chaine(newvar.ptf.ax))
+        valold = Val(chaine(oldvar.ptf.ax))
         If Math.Abs(newvar.ptf.ax) > 999999.999 Then
             sortie.Erreur = sortie.Erreur & ControlChars.Lf & "M00( DEPASSEMENT COORDONNEE X )"
         End If
-        If rotrapid <> cstg43prim Or newvar.g434etat = 1 Then
+        If valnew <> valold Or newvar.g434etat = 1 Then
             axe1 = cstx & chaine(newvar.ptf.ax)
         Else
             axe1 = vbNullString
         End If
-        rotrapid = Val(chaine(newvar.ptf.bx))
-        cstg43prim = Val(chaine(oldvar.ptf.bx))
+        valnew = Val(chaine(newvar.ptf.bx))
+        valold = Val(chaine(oldvar.ptf.bx))
         If Math.Abs(newvar.ptf.bx) > 999999.999 Then
             sortie.Erreur = sortie.Erreur & ControlChars.Lf & "M00( DEPASSEMENT COORDONNEE Y )"
         End If
-        If rotrapid <> cstg43prim Or newvar.g434etat = 1 Then
+        If valnew <> valold Or newvar.g434etat = 1 Then
             axe2 = csty & chaine(newvar.ptf.bx)
         Else
             axe2 = vbNullString
         End If
-        rotrapid = Val(chaine(newvar.ptf.cx))
-        cstg43prim = Val(chaine(oldvar.ptf.cx))
+        valnew = Val(chaine(newvar.ptf.cx))
+        valold = Val(chaine(oldvar.ptf.cx))
         If Math.Abs(newvar.ptf.cx) > 999999.999 Then
             sortie.Erreur = sortie.Erreur & ControlChars.Lf & "M00( DEPASSEMENT COORDONNEE Z )"
         End If
-        If rotrapid <> cstg43prim Or newvar.g434etat = 1 Then
+        If valnew <> valold Or newvar.g434etat = 1 Then
             axe3 = cstz & chaine(newvar.ptf.cx)
         Else
             axe3 = vbNullString
@@ -2226,17 +2224,15 @@ fin:
             If farr <> vbNullString Then
                 sortie.chaine = sortie.chaine & numN() & farr & ControlChars.Lf
             End If
-            zing2 = chaine(newvar.ptf.cx)
-            zing3 = Val(zing2)
-            zing4 = chaine(oldvar.ptf.cx)
-            zing5 = Val(zing4)
-            sday = axe1
-            sday = sday & axe2
-            sday = sday & fvit
-            simpzplun = cstng43 & cstng55
-            If zing5 > zing3 Then
-                If Len(fg84_85) > 1 Then
-                    sortie.chaine = sortie.chaine & fg84_85 & ControlChars.Lf
+            znew = Val(chaine(newvar.ptf.cx))
+            zold = Val(chaine(oldvar.ptf.cx))
+            fxyvit = axe1
+            fxyvit = fxyvit & axe2
+            fxyvit = fxyvit & fvit
+            fac = fa & fc
+            If zold > znew Then
+                If Len(fg69) > 1 Then
+                    sortie.chaine = sortie.chaine & fg69 & ControlChars.Lf
                 End If
                 If Len(fclamps) > 1 Then
                     sortie.chaine = sortie.chaine & numN() & fclamps & ControlChars.Lf
@@ -2244,8 +2240,8 @@ fin:
                 If Len(fclampc) > 1 Then
                     sortie.chaine = sortie.chaine & numN() & fclampc & ControlChars.Lf
                 End If
-                If Len(simpzplun) > 1 Then
-                    sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & zpro & simpzplun & ControlChars.Lf
+                If Len(fac) > 1 Then
+                    sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & fg90 & fac & ControlChars.Lf
                 End If
 
                 If Len(fg68_2) > 1 Then
@@ -2257,25 +2253,25 @@ fin:
                 If Len(fdeclampc) > 1 Then
                     sortie.chaine = sortie.chaine & numN() & fdeclampc & ControlChars.Lf
                 End If
-                If Len(sday) > 1 Then
-                    If Len(simpzplun) > 1 Then
-                        sortie.chaine = sortie.chaine & numN() & sday & ControlChars.Lf
+                If Len(fxyvit) > 1 Then
+                    If Len(fac) > 1 Then
+                        sortie.chaine = sortie.chaine & numN() & fxyvit & ControlChars.Lf
                     Else
-                        sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & zpro & sday & ControlChars.Lf
+                        sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & fg90 & fxyvit & ControlChars.Lf
                     End If
                 End If
-                sortie.chaine = sortie.chaine & numN() & fng34
+                sortie.chaine = sortie.chaine & numN() & fg43h
                 sortie.chaine = sortie.chaine & axe3
                 sortie.chaine = sortie.chaine & fh
             End If
-            If zing3 > zing5 Then
-                sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & zpro
-                sortie.chaine = sortie.chaine & fng34
+            If znew > zold Then
+                sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & fg90
+                sortie.chaine = sortie.chaine & fg43h
                 sortie.chaine = sortie.chaine & axe3
                 sortie.chaine = sortie.chaine & fh
 
-                If Len(fg84_85) > 1 Then
-                    sortie.chaine = sortie.chaine & ControlChars.Lf & fg84_85
+                If Len(fg69) > 1 Then
+                    sortie.chaine = sortie.chaine & ControlChars.Lf & fg69
                 End If
                 If Len(fclamps) > 1 Then
                     sortie.chaine = sortie.chaine & ControlChars.Lf & numN() & fclamps
@@ -2283,8 +2279,8 @@ fin:
                 If Len(fclampc) > 1 Then
                     sortie.chaine = sortie.chaine & ControlChars.Lf & numN() & fclampc
                 End If
-                If Len(simpzplun) > 1 Then
-                    sortie.chaine = sortie.chaine & ControlChars.Lf & numN() & simpzplun
+                If Len(fac) > 1 Then
+                    sortie.chaine = sortie.chaine & ControlChars.Lf & numN() & fac
                 End If
                 If Len(fg68_2) > 1 Then
                     sortie.chaine = sortie.chaine & ControlChars.Lf & fg68_2
@@ -2296,13 +2292,13 @@ fin:
                     sortie.chaine = sortie.chaine & ControlChars.Lf & numN() & fdeclampc
                 End If
 
-                If Len(sday) > 1 Then
-                    sortie.chaine = sortie.chaine & ControlChars.Lf & numN() & sday
+                If Len(fxyvit) > 1 Then
+                    sortie.chaine = sortie.chaine & ControlChars.Lf & numN() & fxyvit
                 End If
             End If
-            If zing3 = zing5 Then
-                If Len(fg84_85) > 1 Then
-                    sortie.chaine = sortie.chaine & fg84_85 & ControlChars.Lf
+            If znew = zold Then
+                If Len(fg69) > 1 Then
+                    sortie.chaine = sortie.chaine & fg69 & ControlChars.Lf
                 End If
                 If Len(fclamps) > 1 Then
                     sortie.chaine = sortie.chaine & numN() & fclamps & ControlChars.Lf
@@ -2310,8 +2306,8 @@ fin:
                 If Len(fclampc) > 1 Then
                     sortie.chaine = sortie.chaine & numN() & fclampc & ControlChars.Lf
                 End If
-                If Len(simpzplun) > 1 Then
-                    sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & zpro & simpzplun & ControlChars.Lf
+                If Len(fac) > 1 Then
+                    sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & fg90 & fac & ControlChars.Lf
                 End If
                 If Len(fg68_2) > 1 Then
                     sortie.chaine = sortie.chaine & fg68_2 & ControlChars.Lf
@@ -2323,11 +2319,11 @@ fin:
                     sortie.chaine = sortie.chaine & numN() & fdeclampc & ControlChars.Lf
                 End If
 
-                If Len(sday) > 1 Then
-                    If Len(simpzplun) > 1 Then
-                        sortie.chaine = sortie.chaine & numN() & sday
+                If Len(fxyvit) > 1 Then
+                    If Len(fac) > 1 Then
+                        sortie.chaine = sortie.chaine & numN() & fxyvit
                     Else
-                        sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & zpro & sday
+                        sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & fg90 & fxyvit
                     End If
                 End If
             End If
@@ -2346,13 +2342,13 @@ fin:
             If Len(fclampc) > 1 Then
                 sortie.chaine = sortie.chaine & numN() & fclampc & ControlChars.Lf
             End If
-            sortie.chaine = sortie.chaine & numN() & fg0 & zpro & fg43_49
+            sortie.chaine = sortie.chaine & numN() & fg0 & fg90 & fg43_49
 
             sortie.chaine = sortie.chaine & axe1
             sortie.chaine = sortie.chaine & axe2
             sortie.chaine = sortie.chaine & axe3
-            sortie.chaine = sortie.chaine & cstng43
-            sortie.chaine = sortie.chaine & cstng55
+            sortie.chaine = sortie.chaine & fa
+            sortie.chaine = sortie.chaine & fc
             sortie.chaine = sortie.chaine & fh
             sortie.chaine = sortie.chaine & fd
             If Len(fdeclamps) > 1 Then
@@ -2375,12 +2371,12 @@ fin:
                 sortie.chaine = sortie.chaine & numN() & fclampc & ControlChars.Lf
             End If
 
-            sortie.chaine = sortie.chaine & numN() & fg0 & zpro & fg43_49
+            sortie.chaine = sortie.chaine & numN() & fg0 & fg90 & fg43_49
             sortie.chaine = sortie.chaine & axe1
             sortie.chaine = sortie.chaine & axe2
             sortie.chaine = sortie.chaine & axe3
-            sortie.chaine = sortie.chaine & cstng43
-            sortie.chaine = sortie.chaine & cstng55
+            sortie.chaine = sortie.chaine & fa
+            sortie.chaine = sortie.chaine & fc
             sortie.chaine = sortie.chaine & fh
             sortie.chaine = sortie.chaine & fd
             sortie.chaine = sortie.chaine & sf
@@ -2405,13 +2401,13 @@ fin:
             If Len(fclampc) > 0 Then
                 sortie.chaine = sortie.chaine & numN() & fclampc & ControlChars.Lf
             End If
-            sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & zpro & fstype
+            sortie.chaine = sortie.chaine & numN() & fg0 & fg1 & fg90 & fstype
             sortie.chaine = sortie.chaine & fg40_41_42
             sortie.chaine = sortie.chaine & axe1
             sortie.chaine = sortie.chaine & axe2
             sortie.chaine = sortie.chaine & axe3
-            sortie.chaine = sortie.chaine & cstng43
-            sortie.chaine = sortie.chaine & cstng55
+            sortie.chaine = sortie.chaine & fa
+            sortie.chaine = sortie.chaine & fc
             sortie.chaine = sortie.chaine & fd
             sortie.chaine = sortie.chaine & sf
             If Len(fdeclamps) > 0 Then
@@ -2430,7 +2426,7 @@ fin:
             If Len(fvit) > 2 Then
                 sortie.chaine = sortie.chaine & numN() & fvit & ControlChars.Lf
             End If
-            sortie.chaine = sortie.chaine & numN() & fg0 & zpro & fg43_49 & fstype
+            sortie.chaine = sortie.chaine & numN() & fg0 & fg90 & fg43_49 & fstype
             sortie.chaine = sortie.chaine & axe1
             sortie.chaine = sortie.chaine & axe2
             sortie.chaine = sortie.chaine & axe3
@@ -2452,7 +2448,7 @@ fin:
                 If Val(chaine(oldvar.ptf.cx)) <> Val(chaine(newvar.cycle.Zaf)) Then
                     oldvar.ptf.cx = oldvar.cycle.Zaf
                 End If
-                svcycx = newvar.ga
+                svga = newvar.ga
                 svptf = newvar.ptf
                 If oldvar.ga <> 0 And oldvar.ga <> 1 And oldvar.ga <> 1.0E+100 Then
                     sortie.chaine = sortie.chaine & numN() & " G80" & ControlChars.Lf
@@ -2461,7 +2457,7 @@ fin:
                 newvar.ptf.cx = newvar.cycle.Zaf
                 format_sortie(oldvar, newvar, sortie)
                 oldvar.ptf = newvar.ptf
-                newvar.ga = svcycx
+                newvar.ga = svga
                 oldvar.ga = 1.0E+100
                 newvar.ptf = svptf
                 oldvar.cycle.Gs = 1.0E+100
@@ -2473,9 +2469,9 @@ fin:
                 ' and P out.
                 valcycle = chaine(newvar.ptf.cx + newvar.cycle.Zp)
                 pzoldvar = chaine(oldvar.ptf.cx + oldvar.cycle.Zp)
-                rotrapid = Val(valcycle)
-                cstg43prim = Val(pzoldvar)
-                If rotrapid <> cstg43prim Or Len(fg0) > 0 Then   ' donc z différent
+                valnew = Val(valcycle)
+                valold = Val(pzoldvar)
+                If valnew <> valold Or Len(fg0) > 0 Then   ' donc z différent
                     flocz = cstz
                     flocz = flocz & valcycle
                 Else
@@ -2483,9 +2479,9 @@ fin:
                 End If
                 valcycle = chaine(newvar.ptf.cx + newvar.cycle.Zr)
                 pzoldvar = chaine(oldvar.ptf.cx + oldvar.cycle.Zr)
-                rotrapid = Val(valcycle)
-                cstg43prim = Val(pzoldvar)
-                If rotrapid <> cstg43prim Or Len(fg0) > 0 Then
+                valnew = Val(valcycle)
+                valold = Val(pzoldvar)
+                If valnew <> valold Or Len(fg0) > 0 Then
                     fstr = cst_r
                     fstr = fstr & valcycle
                 Else
@@ -2495,9 +2491,9 @@ fin:
                 If newvar.ga = 73 Or newvar.ga = 76 Or newvar.ga = 83 Then
                     valcycle = chaine(newvar.cycle.Q)
                     pzoldvar = chaine(oldvar.cycle.Q)
-                    rotrapid = Val(valcycle)
-                    cstg43prim = Val(pzoldvar)
-                    If rotrapid <> cstg43prim Or Len(fg0) > 0 Then
+                    valnew = Val(valcycle)
+                    valold = Val(pzoldvar)
+                    If valnew <> valold Or Len(fg0) > 0 Then
                         fstrlocq = cstq
                         fstrlocq = fstrlocq & valcycle
                     End If
@@ -2508,9 +2504,9 @@ fin:
                 If newvar.ga = 82 Or newvar.ga = 89 Or newvar.ga = 88 Then
                     valcycle = chaine(newvar.cycle.P)
                     pzoldvar = chaine(oldvar.cycle.P)
-                    rotrapid = Val(valcycle)
-                    cstg43prim = Val(pzoldvar)
-                    If rotrapid <> cstg43prim Or Len(fg0) > 0 Then
+                    valnew = Val(valcycle)
+                    valold = Val(pzoldvar)
+                    If valnew <> valold Or Len(fg0) > 0 Then
                         fstrlocq = cstp
                         fstrlocq = fstrlocq & valcycle
                     End If
@@ -2521,12 +2517,12 @@ fin:
                 If newvar.cycle.Gs <> oldvar.cycle.Gs Then
                     Select Case newvar.cycle.Gs
                         Case 98
-                            fa_points = cg98
+                            fg98_99 = cg98
                         Case 99
-                            fa_points = cg99
+                            fg98_99 = cg99
                     End Select
                 Else
-                    fa_points = vbNullString
+                    fg98_99 = vbNullString
                 End If
                 If Len(sortie.chaine) > 0 Then
                     sortie.chaine = sortie.chaine & ControlChars.Lf
@@ -2535,10 +2531,10 @@ fin:
                     sortie.chaine = sortie.chaine & numN() & fclamps & ControlChars.Lf
                 End If
                 sortie.chaine = sortie.chaine & numN() & fg0 & fstype
-                sortie.chaine = sortie.chaine & fa_points
+                sortie.chaine = sortie.chaine & fg98_99
                 sortie.chaine = sortie.chaine & axe1
                 sortie.chaine = sortie.chaine & axe2
-                sortie.chaine = sortie.chaine & cstng43
+                sortie.chaine = sortie.chaine & fa
                 sortie.chaine = sortie.chaine & flocz
                 sortie.chaine = sortie.chaine & fstrlocq
                 sortie.chaine = sortie.chaine & fstrlocp
