@@ -415,7 +415,7 @@ Module Module_PP_5AX
         oldvar.ptf.dx = 1.0E+100
         oldvar.ptf.ex = 0
         oldvar.outil.tc = 1.0E+100
-        oldvar.outil.arr = 0.0E+0
+        oldvar.outil.arr = 0
         oldvar.outil.s = 1.0E+100
         oldvar.outil.rot = 1.0E+100
         oldvar.outil.corrd = 40
@@ -440,7 +440,7 @@ Module Module_PP_5AX
         newvar.gc = 90
         newvar.ge = 94
         newvar.ptf.dx = 0.0 : newvar.ptf.ex = 0.0
-        newvar.outil.arr = 0.0E+0
+        newvar.outil.arr = 0
         newvar.outil.code_arr(0) = cstarr0
         newvar.outil.code_arr(1) = cstarr1
         newvar.outil.code_arr(2) = cstarr2
@@ -851,21 +851,21 @@ Module Module_PP_5AX
                 End If
 
                 If InStr(buffer, "CIRCLE") > 0 Or InStr(buffer, "CYLNDR") > 0 Then
-                    If sortie.cetat = Smini Then
+                    If sortie.cetat = 10 Then
                         sortie.cetat = 2
                     Else
                         words_circle_cylndr()
                     End If
                 End If
                 If InStr(buffer, "HELICAL") > 0 Then
-                    If sortie.cetat = Smini Then
+                    If sortie.cetat = 10 Then
                         sortie.cetat = 2
                     Else
                         word_helical()
                     End If
                 End If
 
-                ' MODE/HIGH,n writes G5.1 Q1 Rn at once for n from 1 to Smini (10) unless START is
+                ' MODE/HIGH,n writes G5.1 Q1 Rn at once for n from 1 to 10 unless START is
                 ' given; with START the switching is left to the G68.2 changes in format_sortie.
                 ' MODE/HIGH,OFF writes G5.1 Q0 unless START mode is on.
                 If InStr(buffer, "MODE") = 1 Then
@@ -894,7 +894,7 @@ Module Module_PP_5AX
                             Else
                                 newvar.high_etat = 0 '' on est plus en cntr d'où écriture explicite à chaque tour
                             End If
-                            If newvar.high >= 1 And newvar.high <= Smini And newvar.high_etat = 0 Then
+                            If newvar.high >= 1 And newvar.high <= 10 And newvar.high_etat = 0 Then
                                 sortie.chaine = cg51q1r & Mid(Str(newvar.high), 2)
                                 newvar.etat = 1
 
@@ -1138,7 +1138,7 @@ Module Module_PP_5AX
         ' The program ends by loading the first tool again when another one is in the spindle, so
         ' the next run starts with it.
         If tabe_apt(1) <> newvar.outil.tc Then
-            sortie.chaine = sortie.chaine & numN() & cstt & Mid(Str(Fmaxi + tabe_apt(1)), 3) & " M6" & ControlChars.Lf
+            sortie.chaine = sortie.chaine & numN() & cstt & Mid(Str(10000 + tabe_apt(1)), 3) & " M6" & ControlChars.Lf
         End If
         sortie.chaine = sortie.chaine & numN() & finligne4 & ControlChars.Lf & "%" & ControlChars.Lf
         PrintLine(nosp, sortie.chaine)
@@ -1213,7 +1213,7 @@ fin:
             newvar.ptf.ax = 1.0E+100
             newvar.ptf.bx = 1.0E+100
             newvar.ptf.cx = 1.0E+100
-            newvar.ptf.dx = 0.0E+100 : newvar.ptf.ex = 0.0E+100
+            newvar.ptf.dx = 0 : newvar.ptf.ex = 0
             newvar.g682m = 69
             newvar.ga = 1.0E+100
             newvar.outil.s = -10
@@ -1225,10 +1225,10 @@ fin:
             oldvar.outil.ts = newvar.outil.ts
             oldvar.outil.h = 1.0E+100
             oldvar.outil.d = 1.0E+100
-            oldvar.outil.s = 0.0E+100
+            oldvar.outil.s = 0
             oldvar.outil.arr = 0
-            oldvar.outil.Forigin = 0.0E+100
-            oldvar.outil.f = 0.0E+100
+            oldvar.outil.Forigin = 0
+            oldvar.outil.f = 0
             oldvar.cycle.Zaf = 1.0E+100
             oldvar.ga = 1.0E+100
             oldvar.gb = 1.0E+100
@@ -1380,10 +1380,10 @@ fin:
         angle1 = 0
         If i = 0 Then
             If j > 0 Then
-                angle1 = 1.570796326794895
+                angle1 = pi / 2
             End If
             If j < 0 Then
-                angle1 = -1.570796326794895
+                angle1 = -pi / 2
             End If
             If j = 0 Then
                 angle1 = 0.0
@@ -1395,7 +1395,7 @@ fin:
                     angle1 = Math.Atan(j / i)
                 End If
                 If j > i Then
-                    angle1 = 1.570796326794895 - Math.Atan(i / j)
+                    angle1 = pi / 2 - Math.Atan(i / j)
                 End If
             End If
             If j < 0 Then
@@ -1404,7 +1404,7 @@ fin:
                     angle1 = -Math.Atan(an2 / i)
                 End If
                 If an2 > i Then
-                    angle1 = -1.570796326794895 + Math.Atan(i / an2)
+                    angle1 = -pi / 2 + Math.Atan(i / an2)
                 End If
             End If
         End If
@@ -1415,16 +1415,16 @@ fin:
                     angle1 = pi - Math.Atan(j / an)
                 End If
                 If j > an Then
-                    angle1 = 1.570796326794895 + Math.Atan(an / j)
+                    angle1 = pi / 2 + Math.Atan(an / j)
                 End If
             End If
             If j < 0 Then
                 an2 = j * -1
                 If an2 <= an Then
-                    angle1 = -3.14159265358979 + Math.Atan(an2 / an)
+                    angle1 = -pi + Math.Atan(an2 / an)
                 End If
                 If an2 > an Then
-                    angle1 = -1.570796326794895 - Math.Atan(an / an2)
+                    angle1 = -pi / 2 - Math.Atan(an / an2)
                 End If
             End If
         End If
@@ -1571,16 +1571,16 @@ fin:
         ' The point is turned about Z by C, then its Y-Z pair is turned by -A about the pivot (py,
         ' pz) set by PIVOTZ. When py and pz are 0 the pivot terms are 0 and the turn is about the
         ' origin.
-        ikey1 = longC * Math.Cos((absC + vectnor0) * 3.14159265358979 / 180)
-        ikey3 = longC * Math.Sin((absC + vectnor0) * 3.14159265358979 / 180)
+        ikey1 = longC * Math.Cos((absC + vectnor0) * pi / 180)
+        ikey3 = longC * Math.Sin((absC + vectnor0) * pi / 180)
         ikey4 = zchangnew
         longA = Math.Sqrt(ikey3 * ikey3 + ikey4 * ikey4)
         absA = angle(ikey4, ikey3)
         longrayonfin = Math.Sqrt(newvar.py * newvar.py + newvar.pz * newvar.pz)
         angrayonfin = angle(newvar.pz, newvar.py)
-        ikey3 = longA * Math.Sin((absA - fin0) * 3.14159265358979 / 180) + newvar.py - longrayonfin * Math.Sin((angrayonfin - fin0) * 3.14159265358979 / 180)
+        ikey3 = longA * Math.Sin((absA - fin0) * pi / 180) + newvar.py - longrayonfin * Math.Sin((angrayonfin - fin0) * pi / 180)
         ikey2 = ikey1
-        ikey4 = longA * Math.Cos((absA - fin0) * 3.14159265358979 / 180) + newvar.pz - longrayonfin * Math.Cos((angrayonfin - fin0) * 3.14159265358979 / 180)
+        ikey4 = longA * Math.Cos((absA - fin0) * pi / 180) + newvar.pz - longrayonfin * Math.Cos((angrayonfin - fin0) * pi / 180)
         ptr.ax = ikey2
         ptr.bx = ikey3
         ptr.cx = ikey4
@@ -1734,13 +1734,13 @@ fin:
                 parg5 = cg93
             End If
         End If
-        ' F is bounded to 1..Fmaxi as rounded by CInt. A normal F word has no decimals; a G93 G1
+        ' F is bounded to Fmini..Fmaxi as rounded by CInt. A normal F word has no decimals; a G93 G1
         ' move writes 3 decimals.
-        If CInt(newvar.outil.f) < 1 Then
-            newvar.outil.f = 1
+        If CInt(newvar.outil.f) < Fmini Then
+            newvar.outil.f = Fmini
         End If
         If CInt(newvar.outil.f) > Fmaxi Then
-            newvar.outil.f = 10000
+            newvar.outil.f = Fmaxi
         End If
         If CInt(newvar.outil.f) <> CInt(oldvar.outil.f) Then
             sfed = cavance & Mid(Str(CInt(newvar.outil.f)), 2)
@@ -1804,9 +1804,9 @@ fin:
             cst4 = calfinpoint2.dx
             cst1 = cst5 + (cst6 - cst5) / 2   ' polaire
             cst2 = cst3 + (cst4 - cst3) / 2   ' azimut
-            caldebintermed.i = Math.Sin(cst2 * 3.14159265358979 / 180) * Math.Cos(cst1 * 3.14159265358979 / 180) ' pour retrouver le vecteur normal à outil
-            caldebintermed.j = Math.Sin(cst2 * 3.14159265358979 / 180) * Math.Sin(cst1 * 3.14159265358979 / 180) ' pour retrouver le vecteur normal à outil
-            caldebintermed.k = Math.Cos(cst2 * 3.14159265358979 / 180) ' pour retrouver le vecteur normal à outil
+            caldebintermed.i = Math.Sin(cst2 * pi / 180) * Math.Cos(cst1 * pi / 180) ' pour retrouver le vecteur normal à outil
+            caldebintermed.j = Math.Sin(cst2 * pi / 180) * Math.Sin(cst1 * pi / 180) ' pour retrouver le vecteur normal à outil
+            caldebintermed.k = Math.Cos(cst2 * pi / 180) ' pour retrouver le vecteur normal à outil
             calfinpointintermed = CalculPointFinal(caldebintermed)
             calfinpointdebut.ax = calfinpoint1.ax + (calfinpoint2.ax - calfinpoint1.ax) / 2
             calfinpointdebut.bx = calfinpoint1.bx + (calfinpoint2.bx - calfinpoint1.bx) / 2
@@ -2928,13 +2928,13 @@ fin:
                 ' CUTTER must come first, since dia is the divisor.
                 newvar.outil.s = 1000 * newvar.outil.s / (pi * newvar.outil.dia)   'formule de pi*D * n = 1000*60 si Vc est en m/mn et Diam en mm
             End If
-            ' Speed is rounded and held in 10..20000, the same bounds as Smini and Smaxi.
+            ' Speed is rounded and held in Smini..Smaxi.
             newvar.outil.s = CInt(newvar.outil.s)
-            If newvar.outil.s < 10 Then
-                newvar.outil.s = 10
+            If newvar.outil.s < Smini Then
+                newvar.outil.s = Smini
             End If
-            If newvar.outil.s > 20000 Then
-                newvar.outil.s = 20000
+            If newvar.outil.s > Smaxi Then
+                newvar.outil.s = Smaxi
             End If
             If InStr(buffer, "CCLW") > 0 Then
                 newvar.outil.rot = 4
@@ -3423,9 +3423,9 @@ fin:
 
     Private Function Asin(ByRef x As Double) As Double
         If x = 1 Then
-            Asin = 1.570796326794895
+            Asin = pi / 2
         ElseIf x = -1 Then
-            Asin = -1.570796326794895
+            Asin = -pi / 2
         Else
             Asin = Math.Atan(x / Math.Sqrt(-x * x + 1))
         End If
