@@ -351,8 +351,8 @@ Module Module_PP_5AX
         Dim mot_apt_cl As String
         Dim incre As Integer
         Dim ibonobch As Short
-        Dim cstnew As Short
-        Dim cstold As Short
+        Dim ligne As Short
+        Dim colonne As Short
         Dim ifix As Double
         Dim path As String = ""
         Dim chaine_attente As String
@@ -388,12 +388,12 @@ Module Module_PP_5AX
         newvar.rotetat = 0
         ' Both matrices start as identity with zero translation (index 0 unused, column 4 holds
         ' the translation), so points pass unchanged until CATMAT.
-        For cstnew = 0 To 3
-            For cstold = 0 To 4
-                newvar.rota(cstnew, cstold) = 0
-                newvar.rotb(cstnew, cstold) = 0
-            Next cstold
-        Next cstnew
+        For ligne = 0 To 3
+            For colonne = 0 To 4
+                newvar.rota(ligne, colonne) = 0
+                newvar.rotb(ligne, colonne) = 0
+            Next colonne
+        Next ligne
         newvar.rota(1, 1) = 1
         newvar.rota(2, 2) = 1
         newvar.rota(3, 3) = 1
@@ -585,8 +585,8 @@ Module Module_PP_5AX
                     ' An existing output file is deleted first because the file is opened for
                     ' Append.
                     If PresenceFichier(path & aptnomfichiersortie & ".tap") Then
-                        Dim smsObjFichier = CreateObject("Scripting.FileSystemObject")
-                        Dim fichier = smsObjFichier.GetFile(path & aptnomfichiersortie & ".tap")
+                        Dim objFileSysObject = CreateObject("Scripting.FileSystemObject")
+                        Dim fichier = objFileSysObject.GetFile(path & aptnomfichiersortie & ".tap")
                         fichier.Delete()
                     End If
                     nosp = FreeFile()
@@ -627,7 +627,6 @@ Module Module_PP_5AX
 
                 If InStr(buffer, "INSERT") = 1 Then
                     imot = Mid(buffer, 8)
-                    imot = imot
                     sortie.chaine = imot
                     newvar.etat = 1
 
@@ -656,8 +655,8 @@ Module Module_PP_5AX
                         diese = Mid(diese, 3)
                         aptnomfichiersortie = NomFichierSP_LD & "S" & diese
                         If PresenceFichier(path & aptnomfichiersortie & ".tap") Then
-                            Dim smsObjFichier = CreateObject("Scripting.FileSystemObject")
-                            Dim fichier = smsObjFichier.GetFile(path & aptnomfichiersortie & ".tap")
+                            Dim objFileSysObject = CreateObject("Scripting.FileSystemObject")
+                            Dim fichier = objFileSysObject.GetFile(path & aptnomfichiersortie & ".tap")
                             fichier.Delete()
                         End If
                         FileClose(nosp)
@@ -1277,8 +1276,7 @@ fin:
             numero1 = numero1 & "."
         End If
 
-        chaine = numero1
-        Return chaine
+        Return numero1
 
     End Function
 
@@ -1289,8 +1287,8 @@ fin:
     Private Sub word_goto()
         Dim cs1, cs2, cs3, z4 As String
         Dim chaine_urlaptsource As String
-        Dim cstnew As Double
-        Dim curs As Double
+        Dim svge As Double
+        Dim svf As Double
         chaine_urlaptsource = Mid(buffer, InStr(buffer, "/") + 1)
         z4 = Mid(chaine_urlaptsource, 1, InStr(chaine_urlaptsource, ",") - 1)
         ptd.x = Val(z4)
@@ -1346,16 +1344,13 @@ fin:
                 ' RAPID holds for one move. The F and G93/G94 last written stay in oldvar because
                 ' the G0 block wrote neither, and P and Q are forced for a following cycle.
                 If newvar.ga = 0 Then
-                    cstnew = oldvar.ge
-                    curs = oldvar.outil.f
+                    svge = oldvar.ge
+                    svf = oldvar.outil.f
                     oldegalnew()
                     oldvar.cycle.P = -1
                     oldvar.cycle.Q = -1
-                    oldvar.ge = cstnew
-                    oldvar.outil.f = curs
-                    newvar.ga = 1.0E+100
-                    oldvar.cycle.P = -1
-                    oldvar.cycle.Q = -1
+                    oldvar.ge = svge
+                    oldvar.outil.f = svf
                     newvar.ga = 1.0E+100
                 Else
                     oldegalnew()
@@ -1428,8 +1423,7 @@ fin:
                 End If
             End If
         End If
-        an2 = angle1 * (180 / pi)
-        angle = an2
+        angle = angle1 * (180 / pi)
     End Function
 
     ''' <summary>
@@ -1449,13 +1443,13 @@ fin:
         Dim longrayonfin As Double
         Dim angrayonfin As Double
         Dim ptr As pointfinal
-        Dim ikey1, ikey2, ikey3, ikey4 As Double
+        Dim xrot, yrot, zrot As Double
         Dim tab(6, 3) As Double
         Dim abs1 As Double
         Dim ord1 As Double
         Dim Rot_etat As Short
-        Dim cstold As Short
-        Dim cstnew As Short
+        Dim ligne As Short
+        Dim dernier As Short
         Dim xchangold, ychangold, zchangold As Double
         Dim xchangnew, ychangnew, zchangnew As Double
         Dim vectnorx, vectnory, vectnorz As Double
@@ -1463,8 +1457,8 @@ fin:
         ord1 = 0
         abs1 = 0
         Rot_etat = 0
-        cstold = 0
-        cstnew = 0
+        ligne = 0
+        dernier = 0
 
         xchangold = newvar.rotb(1, 1) * ptd.x + newvar.rotb(1, 2) * ptd.y + newvar.rotb(1, 3) * ptd.z + newvar.rotb(1, 4)
         ychangold = newvar.rotb(2, 1) * ptd.x + newvar.rotb(2, 2) * ptd.y + newvar.rotb(2, 3) * ptd.z + newvar.rotb(2, 4)
@@ -1529,22 +1523,22 @@ fin:
         tab(5, 2) = -fin0
         tab(5, 3) = vectnor0 + 180
         tab(5, 1) = Math.Abs(tab(5, 2) - tab(1, 2)) + Math.Abs(tab(5, 3) - tab(1, 3))
-        cstnew = 5
+        dernier = 5
         ' The mirrored rows are tried only when A is above 0 and at most 30 degrees; otherwise the
         ' loop looks at row 2 alone.
         If tab(4, 2) < -30 Or fin0 = 0 Then
-            cstnew = 2
+            dernier = 2
         End If
         tab(6, 2) = tab(2, 2)
         tab(6, 3) = tab(2, 3)
 
-        For cstold = 2 To cstnew
-            If tab(2, 1) > tab(cstold, 1) Then
-                tab(6, 1) = tab(cstold, 1)
-                tab(6, 2) = tab(cstold, 2)
-                tab(6, 3) = tab(cstold, 3)
+        For ligne = 2 To dernier
+            If tab(2, 1) > tab(ligne, 1) Then
+                tab(6, 1) = tab(ligne, 1)
+                tab(6, 2) = tab(ligne, 2)
+                tab(6, 3) = tab(ligne, 3)
             End If
-        Next cstold
+        Next ligne
         fin0 = tab(6, 2)
         vectnor0 = tab(6, 3)
         ' Unless C was forced, C is shifted by whole turns to within 180 degrees of the current C,
@@ -1571,19 +1565,18 @@ fin:
         ' The point is turned about Z by C, then its Y-Z pair is turned by -A about the pivot (py,
         ' pz) set by PIVOTZ. When py and pz are 0 the pivot terms are 0 and the turn is about the
         ' origin.
-        ikey1 = longC * Math.Cos((absC + vectnor0) * pi / 180)
-        ikey3 = longC * Math.Sin((absC + vectnor0) * pi / 180)
-        ikey4 = zchangnew
-        longA = Math.Sqrt(ikey3 * ikey3 + ikey4 * ikey4)
-        absA = angle(ikey4, ikey3)
+        xrot = longC * Math.Cos((absC + vectnor0) * pi / 180)
+        yrot = longC * Math.Sin((absC + vectnor0) * pi / 180)
+        zrot = zchangnew
+        longA = Math.Sqrt(yrot * yrot + zrot * zrot)
+        absA = angle(zrot, yrot)
         longrayonfin = Math.Sqrt(newvar.py * newvar.py + newvar.pz * newvar.pz)
         angrayonfin = angle(newvar.pz, newvar.py)
-        ikey3 = longA * Math.Sin((absA - fin0) * pi / 180) + newvar.py - longrayonfin * Math.Sin((angrayonfin - fin0) * pi / 180)
-        ikey2 = ikey1
-        ikey4 = longA * Math.Cos((absA - fin0) * pi / 180) + newvar.pz - longrayonfin * Math.Cos((angrayonfin - fin0) * pi / 180)
-        ptr.ax = ikey2
-        ptr.bx = ikey3
-        ptr.cx = ikey4
+        yrot = longA * Math.Sin((absA - fin0) * pi / 180) + newvar.py - longrayonfin * Math.Sin((angrayonfin - fin0) * pi / 180)
+        zrot = longA * Math.Cos((absA - fin0) * pi / 180) + newvar.pz - longrayonfin * Math.Cos((angrayonfin - fin0) * pi / 180)
+        ptr.ax = xrot
+        ptr.bx = yrot
+        ptr.cx = zrot
         ptr.dx = fin0
         ptr.ex = vectnor0
         ' In G43.4 mode X, Y, Z stay in the transformed part frame and are not turned by A and C;
@@ -2744,17 +2737,17 @@ fin:
         If newvar.gz <> oldvar.ga Then
             oldvar.ga = 1.0E+100
         End If
-        Dim dcool As Double
-        Dim decoldz As Double
-        dcool = newvar.ptc.at
-        decoldz = newvar.ptc.fin.cx - newvar.ptc.debut.cx
+        Dim attotal As Double
+        Dim dztotal As Double
+        attotal = newvar.ptc.at
+        dztotal = newvar.ptc.fin.cx - newvar.ptc.debut.cx
         While newvar.ptc.at >= 360
             newvar.ptc.at = newvar.ptc.at - 360
             newvar.ptc.ix = newvar.ptc.axc - newvar.ptc.debut.ax
             newvar.ptc.jx = newvar.ptc.bxc - newvar.ptc.debut.bx
             newvar.ptf.ax = newvar.ptc.debut.ax
             newvar.ptf.bx = newvar.ptc.debut.bx
-            newvar.ptf.cx = newvar.ptc.fin.cx - decoldz / dcool * newvar.ptc.at
+            newvar.ptf.cx = newvar.ptc.fin.cx - dztotal / attotal * newvar.ptc.at
             newvar.ga = newvar.ptc.g
             oldvar.ptf.ax = 1.0E+100
             oldvar.ptf.bx = 1.0E+100
@@ -3346,17 +3339,17 @@ fin:
         Dim chaine_bidon As String
         Dim determ As Double
         Dim detwork As Double
-        Dim cstn7 As Short
-        Dim cstm6 As Short
+        Dim ligne As Short
+        Dim colonne As Short
 
 
         Dim rot5(3, 4) As Double
-        Dim godam(3, 3) As Double
+        Dim inverse(3, 3) As Double
         chaine_urlaptsource = Mid(buffer, InStr(buffer, "/") + 1)
-        For cstn7 = 1 To 3
-            For cstm6 = 1 To 3
+        For ligne = 1 To 3
+            For colonne = 1 To 3
                 chaine_bidon = Mid(chaine_urlaptsource, 1, InStr(chaine_urlaptsource, ",") - 1)
-                rot5(cstn7, cstm6) = Val(chaine_bidon)
+                rot5(ligne, colonne) = Val(chaine_bidon)
 
                 chaine_urlaptsource = Mid(chaine_urlaptsource, InStr(chaine_urlaptsource, ",") + 1)
             Next
@@ -3371,9 +3364,9 @@ fin:
         rot5(3, 4) = Val(chaine_bidon)
 
 
-        For cstn7 = 1 To 3
-            For cstm6 = 1 To 3
-                newvar.rotb(cstn7, cstm6) = rot5(cstn7, cstm6)
+        For ligne = 1 To 3
+            For colonne = 1 To 3
+                newvar.rotb(ligne, colonne) = rot5(ligne, colonne)
             Next
         Next
         newvar.rotb(1, 4) = rot5(1, 4)
@@ -3386,21 +3379,21 @@ fin:
         ' = p.
         If newvar.rotetat = 0 Then
 
-            ' Determinant by the rule of Sarrus; godam is the adjugate divided by it, which is the
-            ' inverse of the 3x3 part.
+            ' Determinant by the rule of Sarrus; inverse, the inverse of the 3x3 part, is the adjugate
+            ' divided by it.
             determ = rot5(1, 1) * rot5(2, 2) * rot5(3, 3) + rot5(1, 2) * rot5(2, 3) * rot5(3, 1) + rot5(1, 3) * rot5(2, 1) * rot5(3, 2)
             determ = determ - rot5(1, 3) * rot5(2, 2) * rot5(3, 1) - rot5(2, 3) * rot5(3, 2) * rot5(1, 1) - rot5(3, 3) * rot5(1, 2) * rot5(2, 1)
             If determ <> 0 Then
                 detwork = 1 / determ
-                godam(1, 1) = detwork * (rot5(2, 2) * rot5(3, 3) - rot5(2, 3) * rot5(3, 2))
-                godam(1, 2) = detwork * (rot5(1, 3) * rot5(3, 2) - rot5(1, 2) * rot5(3, 3))
-                godam(1, 3) = detwork * (rot5(1, 2) * rot5(2, 3) - rot5(1, 3) * rot5(2, 2))
-                godam(2, 1) = detwork * (rot5(2, 3) * rot5(3, 1) - rot5(2, 1) * rot5(3, 3))
-                godam(2, 2) = detwork * (rot5(1, 1) * rot5(3, 3) - rot5(1, 3) * rot5(3, 1))
-                godam(2, 3) = detwork * (rot5(1, 3) * rot5(2, 1) - rot5(1, 1) * rot5(2, 3))
-                godam(3, 1) = detwork * (rot5(2, 1) * rot5(3, 2) - rot5(2, 2) * rot5(3, 1))
-                godam(3, 2) = detwork * (rot5(1, 2) * rot5(3, 1) - rot5(1, 1) * rot5(3, 2))
-                godam(3, 3) = detwork * (rot5(1, 1) * rot5(2, 2) - rot5(1, 2) * rot5(2, 1))
+                inverse(1, 1) = detwork * (rot5(2, 2) * rot5(3, 3) - rot5(2, 3) * rot5(3, 2))
+                inverse(1, 2) = detwork * (rot5(1, 3) * rot5(3, 2) - rot5(1, 2) * rot5(3, 3))
+                inverse(1, 3) = detwork * (rot5(1, 2) * rot5(2, 3) - rot5(1, 3) * rot5(2, 2))
+                inverse(2, 1) = detwork * (rot5(2, 3) * rot5(3, 1) - rot5(2, 1) * rot5(3, 3))
+                inverse(2, 2) = detwork * (rot5(1, 1) * rot5(3, 3) - rot5(1, 3) * rot5(3, 1))
+                inverse(2, 3) = detwork * (rot5(1, 3) * rot5(2, 1) - rot5(1, 1) * rot5(2, 3))
+                inverse(3, 1) = detwork * (rot5(2, 1) * rot5(3, 2) - rot5(2, 2) * rot5(3, 1))
+                inverse(3, 2) = detwork * (rot5(1, 2) * rot5(3, 1) - rot5(1, 1) * rot5(3, 2))
+                inverse(3, 3) = detwork * (rot5(1, 1) * rot5(2, 2) - rot5(1, 2) * rot5(2, 1))
             Else
                 ' A singular matrix leaves rota and rotetat as they were, so the next CATMAT tries
                 ' to build the inverse again.
@@ -3408,9 +3401,9 @@ fin:
                 GoTo fin
             End If
 
-            For cstn7 = 1 To 3
-                For cstm6 = 1 To 3
-                    newvar.rota(cstn7, cstm6) = godam(cstn7, cstm6)
+            For ligne = 1 To 3
+                For colonne = 1 To 3
+                    newvar.rota(ligne, colonne) = inverse(ligne, colonne)
                 Next
             Next
             newvar.rota(1, 4) = -rot5(1, 4)
