@@ -2573,9 +2573,9 @@ fin:
     ''' and cetat becomes 1.
     ''' </summary>
     Private Sub words_circle_cylndr()
-        Dim sva2 As Double
-        Dim sva3 As Double
-        Dim svb4 As Double
+        Dim angdebut As Double
+        Dim angfin As Double
+        Dim balayage As Double
         Dim ad2 As Double
         Dim chaine_urlaptsource As String
         Dim cstng43 As String
@@ -2665,21 +2665,21 @@ fin:
         ' Both angles are measured from the point towards the centre, so their difference is the
         ' swept angle; the end is shifted by 360 to match the direction. Example: G3 with start 10
         ' and end -80 gives 280 - 10 = 270.
-        sva2 = angle(cercle.axc - cercle.debut.ax, cercle.bxc - cercle.debut.bx)   ' point de départ
-        sva3 = angle(cercle.axc - cercle.fin.ax, cercle.bxc - cercle.fin.bx)   ' point arrivé
-        If cercle.g = 3 And sva3 < sva2 Then   ' g=3 sens trigo ( anti horaire  positif
-            sva3 = 360 + sva3  ' on vient en valeur positive (2eme quadrant par -x et -y  ( angles de -180 à -90
+        angdebut = angle(cercle.axc - cercle.debut.ax, cercle.bxc - cercle.debut.bx)   ' point de départ
+        angfin = angle(cercle.axc - cercle.fin.ax, cercle.bxc - cercle.fin.bx)   ' point arrivé
+        If cercle.g = 3 And angfin < angdebut Then   ' g=3 sens trigo ( anti horaire  positif
+            angfin = 360 + angfin  ' on vient en valeur positive (2eme quadrant par -x et -y  ( angles de -180 à -90
         End If
-        If cercle.g = 2 And sva3 > sva2 Then   ' g=2 sens horaire negatif
-            sva3 = sva3 - 360
+        If cercle.g = 2 And angfin > angdebut Then   ' g=2 sens horaire negatif
+            angfin = angfin - 360
         End If
-        svb4 = sva3 - sva2   ' angle brut Atreel
-        If svb4 < 0 Then
-            svb4 = -svb4
+        balayage = angfin - angdebut   ' angle brut Atreel
+        If balayage < 0 Then
+            balayage = -balayage
         End If
         ' Start and end equal at 3 decimals count as a full turn of 360.
         If Val(chaine(cercle.fin.ax)) = Val(chaine(cercle.debut.ax)) And Val(chaine(cercle.fin.bx)) = Val(chaine(cercle.debut.bx)) Then
-            svb4 = 360
+            balayage = 360
         End If
         ad2 = 0
 
@@ -2695,12 +2695,12 @@ fin:
         If cercle.g = oldvar.ga And sortie.cetat = 1 Then
             If Val(chaine(cercle.axc)) = Val(chaine(newvar.ptc.axc)) And Val(chaine(cercle.bxc)) = Val(chaine(newvar.ptc.bxc)) And dc = ad2 Then
                 newvar.ptc.fin = cercle.fin
-                newvar.ptc.at = newvar.ptc.at + svb4
+                newvar.ptc.at = newvar.ptc.at + balayage
             Else
                 newvar.etat = 1
                 spcircle()
                 newvar.ptc = cercle
-                newvar.ptc.at = svb4
+                newvar.ptc.at = balayage
             End If
         Else
             If (oldvar.ga = 2 Or oldvar.ga = 3) And sortie.cetat = 1 Then
@@ -2708,7 +2708,7 @@ fin:
                 spcircle()
             End If
             newvar.ptc = cercle
-            newvar.ptc.at = svb4
+            newvar.ptc.at = balayage
             newvar.ga = newvar.ptc.g
             ' gz keeps the mode in effect before the arc so spcircle can tell whether the G word
             ' must be forced.
