@@ -1841,7 +1841,6 @@ fin:
         Dim axe1 As String
         Dim axe2 As String
         Dim axe3 As String
-        Dim res As String
         Dim bloc682 As String
         Dim fa As String
         Dim fc As String
@@ -1884,7 +1883,6 @@ fin:
         Dim valcycle As String
         Dim pzoldvar As String
 
-        res = vbNullString
         fg0 = vbNullString
         fg1 = vbNullString
         fg90 = vbNullString
@@ -2125,14 +2123,14 @@ fin:
 
         fg69 = vbNullString
 
-        res = fa & fc
+        fac = fa & fc
         fg51q1r = vbNullString
         fg51q0 = vbNullString
 
         ' An A or C word in G68.2 auto mode writes a new plane: origin g682x, g682y, g682z turned
         ' by rota, with fixed I90. J0. K-90. when both angles round to 0, else I = C and J = A,
         ' followed by G53.1.
-        If Len(res) > 0 And newvar.g682auto = 1 Then
+        If Len(fac) > 0 And newvar.g682auto = 1 Then
             rot_1_4 = newvar.rota(1, 1) * newvar.g682x + newvar.rota(1, 2) * newvar.g682y + newvar.rota(1, 3) * newvar.g682z
             rot_2_4 = newvar.rota(2, 1) * newvar.g682x + newvar.rota(2, 2) * newvar.g682y + newvar.rota(2, 3) * newvar.g682z
             rot_3_4 = newvar.rota(3, 1) * newvar.g682x + newvar.rota(3, 2) * newvar.g682y + newvar.rota(3, 3) * newvar.g682z
@@ -2222,7 +2220,6 @@ fin:
             fxyvit = axe1
             fxyvit = fxyvit & axe2
             fxyvit = fxyvit & fvit
-            fac = fa & fc
             If zold > znew Then
                 If Len(fg69) > 1 Then
                     sortie.chaine = sortie.chaine & fg69 & ControlChars.Lf
